@@ -1,10 +1,20 @@
 #!/usr/bin/env bash
-# Starts one program after ./test.sh has built it: ./start.sh icon ARGS...
+# Starts one program after ./test.sh has built it:
+#   ./start.sh icon ARGS...   the icon command
+#   ./start.sh service        PowerBiosServer in the service host, on an empty event log
 set -euo pipefail
 here=$(cd "$(dirname "$0")" && pwd)
 program=$1
 shift
+# The service and the panel meet in Mono's local event log (its default one stores nothing).
+export MONO_EVENTLOG_TYPE=${MONO_EVENTLOG_TYPE:-local:/tmp/PowerBiosServer/eventlog}
+eventlog=${MONO_EVENTLOG_TYPE#local:}
 case "$program" in
   icon) exec mono "$here/001_ICon/src/icon/bin/Release/net48/icon.exe" "$@" ;;
-  *) echo "usage: $0 icon ARGS..." >&2; exit 2 ;;
+  service)
+    # Mono's local log refuses ModifyOverflowPolicy, so the constructor cannot clear
+    # PowerBiosServerLog: start on empty logs, as WatchWMI's empty-log check expects.
+    rm -rf "$eventlog/OutLog" "$eventlog/PowerBiosServerLog"
+    exec mono "$here/stubs/ServiceHost/bin/Release/net48/ServiceHost.exe" "$here/002_PowerBiosServer/src/bin/Release/net48/PowerBiosServer.exe" ;;
+  *) echo "usage: $0 icon ARGS... | service" >&2; exit 2 ;;
 esac

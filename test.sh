@@ -16,7 +16,7 @@ packages=$(dotnet nuget locals global-packages -l | sed 's/^global-packages: //'
 runner="$packages/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe"
 
 status=0
-for tests in 001_ICon/tests/icon; do
+for tests in 001_ICon/tests/icon 002_PowerBiosServer/tests; do
   dotnet build -c Release "$tests" -v q -nologo
   mono "$runner" "$tests"/bin/Release/net48/*.Tests.dll -noshadow || status=1
 done

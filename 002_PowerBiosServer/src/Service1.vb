@@ -77,6 +77,28 @@ Public Class Service1
     Protected Overloads Overrides Sub OnStop()
     End Sub
 
+    ' 128 starts the hotkey watch; every other code goes to the GARNELIA device, and its reply is
+    ' logged for the panel as "Arg" + (code - 128) + "^" + Data, e.g. 130 -> "Arg002^1".
+    Protected Overrides Sub OnCustomCommand(ByVal command As Integer)
+        If command = 128 Then
+            WatchWMI()
+            Return
+        End If
+        Try
+            method = GarneliaOBJ.Methods_.Item("SetCommand")
+            inParam = method.InParameters.SpawnInstance_()
+            inParam.Properties_.Item("Command").Value = command
+            ' 160 sets the G-sensor to the value the panel wrote to PowerBiosServerLog.
+            If command = 160 Then
+                inParam.Properties_.Item("Data").Value = data
+            End If
+            Dim reply As WbemScripting.SWbemObject = GarneliaOBJ.ExecMethod_("SetCommand", inParam)
+            Me.OutLog.WriteEntry("Arg" + Format(command - 128, "000") + "^" + reply.Properties_.Item("Data").Value())
+        Catch ex As Exception
+            Me.OutLog.WriteEntry("Query WMI fail")
+        End Try
+    End Sub
+
     Public Sub New()
         MyBase.New()
         InitializeComponent()

@@ -1,0 +1,88 @@
+// Stand-in for the Windows service control manager: runs the ServiceBase classes of a service
+// assembly as the manager would (mono-service passes no custom commands). It creates each,
+// calls OnStart, reports it Running under its ServiceName for ServiceController (NAME.pid),
+// hands every command that a ServiceController sends (NAME.commands) to OnCustomCommand in
+// order, and calls OnStop when ended with SIGINT or SIGTERM.
+//   mono ServiceHost.exe PowerBiosServer.exe
+using System;
+using System.Collections.Generic;
+using System.Diagnostics;
+using System.IO;
+using System.Linq;
+using System.Reflection;
+using System.ServiceProcess;
+using System.Threading;
+using Mono.Unix;
+using Mono.Unix.Native;
+
+namespace ServiceHost
+{
+    internal static class Host
+    {
+        private const BindingFlags Protected = BindingFlags.Instance | BindingFlags.NonPublic | BindingFlags.Public;
+
+        private static int Main(string[] args)
+        {
+            Type serviceBase = Type.GetType("System.ServiceProcess.ServiceBase, System.ServiceProcess, Version=4.0.0.0, Culture=neutral, PublicKeyToken=b03f5f7f11d50a3a", true);
+            var services = Assembly.LoadFrom(args[0]).GetTypes()
+                .Where(type => type.IsSubclassOf(serviceBase) && !type.IsAbstract)
+                .Select(Activator.CreateInstance).ToList();
+            var read = new Dictionary<object, long>();
+            var signals = new[] { new UnixSignal(Signum.SIGINT), new UnixSignal(Signum.SIGTERM) };
+
+            foreach (object service in services)
+            {
+                Call(service, "OnStart", new object[] { args.Skip(1).ToArray() });
+                string commands = ServiceController.PathOf(Name(service), ".commands");
+                read[service] = File.Exists(commands) ? new FileInfo(commands).Length : 0;
+                File.WriteAllText(ServiceController.PathOf(Name(service), ".pid"), Process.GetCurrentProcess().Id.ToString());
+                Console.WriteLine(Name(service) + " Running");
+            }
+
+            while (!signals.Any(signal => signal.IsSet))
+            {
+                Thread.Sleep(50);
+                foreach (object service in services)
+                {
+                    string commands = ServiceController.PathOf(Name(service), ".commands");
+                    if (!File.Exists(commands) || new FileInfo(commands).Length <= read[service])
+                        continue;
+                    using (var stream = new FileStream(commands, FileMode.Open, FileAccess.Read, FileShare.ReadWrite))
+                    {
+                        stream.Seek(read[service], SeekOrigin.Begin);
+                        string text = new StreamReader(stream).ReadToEnd();
+                        // Only whole lines count; a line still being written waits for the next round.
+                        read[service] += text.LastIndexOf('\n') + 1;
+                        foreach (string line in text.Substring(0, text.LastIndexOf('\n') + 1).Split(new[] { '\n' }, StringSplitOptions.RemoveEmptyEntries))
+                            Call(service, "OnCustomCommand", new object[] { int.Parse(line) });
+                    }
+                }
+            }
+
+            foreach (object service in services)
+            {
+                File.Delete(ServiceController.PathOf(Name(service), ".pid"));
+                Call(service, "OnStop", new object[0]);
+                Console.WriteLine(Name(service) + " Stopped");
+            }
+            return 0;
+        }
+
+        private static string Name(object service)
+        {
+            return (string)service.GetType().GetProperty("ServiceName").GetValue(service);
+        }
+
+        private static void Call(object service, string method, object[] arguments)
+        {
+            try
+            {
+                service.GetType().GetMethod(method, Protected).Invoke(service, arguments);
+            }
+            catch (TargetInvocationException e)
+            {
+                Console.Error.WriteLine(Name(service) + "." + method + ": " + e.InnerException);
+            }
+        }
+    }
+}
