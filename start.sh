@@ -2,6 +2,7 @@
 # Starts one program after ./test.sh has built it:
 #   ./start.sh icon ARGS...   the icon command
 #   ./start.sh service        PowerBiosServer in the service host, on an empty event log
+#   ./start.sh panel          the ICon tray panel (needs the service; $DISPLAY, or Xvfb)
 set -euo pipefail
 here=$(cd "$(dirname "$0")" && pwd)
 program=$1
@@ -16,5 +17,8 @@ case "$program" in
     # PowerBiosServerLog: start on empty logs, as WatchWMI's empty-log check expects.
     rm -rf "$eventlog/OutLog" "$eventlog/PowerBiosServerLog"
     exec mono "$here/stubs/ServiceHost/bin/Release/net48/ServiceHost.exe" "$here/002_PowerBiosServer/src/bin/Release/net48/PowerBiosServer.exe" ;;
-  *) echo "usage: $0 icon ARGS... | service" >&2; exit 2 ;;
+  panel)
+    cd "$here/001_ICon/src/ICon/bin/Release/net48"
+    if [ -n "${DISPLAY:-}" ]; then exec mono ICon.exe; else exec xvfb-run -a mono ICon.exe; fi ;;
+  *) echo "usage: $0 icon ARGS... | service | panel" >&2; exit 2 ;;
 esac

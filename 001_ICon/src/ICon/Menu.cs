@@ -653,6 +653,13 @@ namespace ICon
 		/// </summary>
 		public void eventLog1_EntryWritten(object sender, System.Diagnostics.EntryWrittenEventArgs e) 
 		{
+			// Mono's EventLog ignores SynchronizingObject; this hands the entry to the form's
+			// thread as Windows does.
+			if(InvokeRequired)
+			{
+				BeginInvoke(new System.Diagnostics.EntryWrittenEventHandler(eventLog1_EntryWritten), sender, e);
+				return;
+			}
 			try
 			{
 				String message;
