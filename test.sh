@@ -15,9 +15,10 @@ make -s -C stubs
 packages=$(dotnet nuget locals global-packages -l | sed 's/^global-packages: //')
 runner="$packages/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe"
 
+# The panel's tests need a display: every run gets its own Xvfb.
 status=0
-for tests in 001_ICon/tests/icon 002_PowerBiosServer/tests; do
+for tests in 001_ICon/tests/icon 002_PowerBiosServer/tests 001_ICon/tests/ICon; do
   dotnet build -c Release "$tests" -v q -nologo
-  mono "$runner" "$tests"/bin/Release/net48/*.Tests.dll -noshadow || status=1
+  xvfb-run -a mono "$runner" "$tests"/bin/Release/net48/*.Tests.dll -noshadow || status=1
 done
 exit $status
