@@ -116,7 +116,8 @@ namespace ICon.Tests
 
         public void Dispose()
         {
-            Menu.Invoke(new Action(Application.ExitThread));
+            // Mono's local event log throws if its watcher is finalized first: dispose it in time.
+            Menu.Invoke(new Action(() => { Get<EventLog>("eventLog1").Dispose(); Application.ExitThread(); }));
             host.Kill();
             host.WaitForExit();
         }
