@@ -15,10 +15,11 @@ make -s -C stubs
 packages=$(dotnet nuget locals global-packages -l | sed 's/^global-packages: //')
 runner="$packages/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe"
 
-# The panel's tests need a display: every run gets its own Xvfb.
-status=0
-for tests in 001_ICon/tests/icon 002_PowerBiosServer/tests 001_ICon/tests/ICon; do
-  dotnet build -c Release "$tests" -v q -nologo
-  xvfb-run -a mono "$runner" "$tests"/bin/Release/net48/*.Tests.dll -noshadow || status=1
+tests="001_ICon/tests/icon 002_PowerBiosServer/tests 001_ICon/tests/ICon"
+assemblies=""
+for project in $tests; do
+  dotnet build -c Release "$project" -v q -nologo
+  assemblies="$assemblies $(ls "$project"/bin/Release/net48/*.Tests.dll)"
 done
-exit $status
+# One runner, one Xvfb for the panel's tests; the tests share process-wide settings, so one at a time.
+xvfb-run -a mono "$runner" $assemblies -noshadow -parallel none

@@ -151,6 +151,8 @@ namespace ICon.Tests
         [Fact]
         public void BridgeBatteryButtonShowsTheBatteryStatus()
         {
+            // timer2 hides every pop-up it has shown: wait for its last round to end.
+            Assert.True(PanelRun.WaitFor(() => !panel.OnUi(() => panel.Get<Timer>("timer2").Enabled)));
             panel.Click("btnBridgeBattery");
             Assert.True(PanelRun.WaitFor(() => Visible("_BatteryStatus")));
             Assert.True(PanelRun.WaitFor(() => !Visible("_BatteryStatus")));
