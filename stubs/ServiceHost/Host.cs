@@ -27,14 +27,14 @@ namespace ServiceHost
             var services = Assembly.LoadFrom(args[0]).GetTypes()
                 .Where(type => type.IsSubclassOf(serviceBase) && !type.IsAbstract)
                 .Select(Activator.CreateInstance).ToList();
+            var commands = services.ToDictionary(service => service, service => ServiceController.PathOf(Name(service), ".commands"));
             var read = new Dictionary<object, long>();
             var signals = new[] { new UnixSignal(Signum.SIGINT), new UnixSignal(Signum.SIGTERM) };
 
             foreach (object service in services)
             {
                 Call(service, "OnStart", new object[] { args.Skip(1).ToArray() });
-                string commands = ServiceController.PathOf(Name(service), ".commands");
-                read[service] = File.Exists(commands) ? new FileInfo(commands).Length : 0;
+                read[service] = File.Exists(commands[service]) ? new FileInfo(commands[service]).Length : 0;
                 File.WriteAllText(ServiceController.PathOf(Name(service), ".pid"), Process.GetCurrentProcess().Id.ToString());
                 Console.WriteLine(Name(service) + " Running");
             }
@@ -44,16 +44,16 @@ namespace ServiceHost
                 Thread.Sleep(50);
                 foreach (object service in services)
                 {
-                    string commands = ServiceController.PathOf(Name(service), ".commands");
-                    if (!File.Exists(commands) || new FileInfo(commands).Length <= read[service])
+                    if (!File.Exists(commands[service]) || new FileInfo(commands[service]).Length <= read[service])
                         continue;
-                    using (var stream = new FileStream(commands, FileMode.Open, FileAccess.Read, FileShare.ReadWrite))
+                    using (var stream = new FileStream(commands[service], FileMode.Open, FileAccess.Read, FileShare.ReadWrite))
                     {
                         stream.Seek(read[service], SeekOrigin.Begin);
                         string text = new StreamReader(stream).ReadToEnd();
                         // Only whole lines count; a line still being written waits for the next round.
-                        read[service] += text.LastIndexOf('\n') + 1;
-                        foreach (string line in text.Substring(0, text.LastIndexOf('\n') + 1).Split(new[] { '\n' }, StringSplitOptions.RemoveEmptyEntries))
+                        int whole = text.LastIndexOf('\n') + 1;
+                        read[service] += whole;
+                        foreach (string line in text.Substring(0, whole).Split(new[] { '\n' }, StringSplitOptions.RemoveEmptyEntries))
                             Call(service, "OnCustomCommand", new object[] { int.Parse(line) });
                     }
                 }
