@@ -63,6 +63,10 @@ namespace ServiceHost
             {
                 File.Delete(ServiceController.PathOf(Name(service), ".pid"));
                 Call(service, "OnStop", new object[0]);
+                // The manager ends the process here; under Mono a watched local EventLog left to the
+                // finalizer throws once its FileSystemWatcher is finalized first, so dispose them now.
+                foreach (FieldInfo field in service.GetType().GetFields(Protected).Where(field => field.FieldType == typeof(EventLog)))
+                    ((EventLog)field.GetValue(service))?.Dispose();
                 Console.WriteLine(Name(service) + " Stopped");
             }
             return 0;
