@@ -14,7 +14,7 @@ case "$program" in
   icon) exec mono "$here/001_ICon/src/icon/bin/Release/net48/icon.exe" "$@" ;;
   service)
     # Mono's local log refuses ModifyOverflowPolicy, so the constructor cannot clear
-    # PowerBiosServerLog: start on empty logs, as WatchWMI's empty-log check expects.
+    # PowerBiosServerLog: start on empty logs, as the constructor means to.
     rm -rf "$eventlog/OutLog" "$eventlog/PowerBiosServerLog"
     exec mono "$here/stubs/ServiceHost/bin/Release/net48/ServiceHost.exe" "$here/002_PowerBiosServer/src/bin/Release/net48/PowerBiosServer.exe" ;;
   panel)

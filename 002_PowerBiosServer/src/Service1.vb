@@ -119,8 +119,8 @@ Public Class Service1
         Me.InLog.Source = "PowerBiosServerSource"
         Me.InLog.Log = "PowerBiosServerLog"
         Try
-            ' Clearing both logs on every construction is what lets WatchWMI's empty-log check
-            ' pass again.
+            ' Both logs are cleared on every construction, and StartWMI False lets the next
+            ' WatchWMI subscribe.
             Me.OutLog.Clear()
             Me.OutLog.ModifyOverflowPolicy(OverflowAction.OverwriteAsNeeded, 0)
             Me.InLog.Clear()
@@ -153,10 +153,9 @@ Public Class Service1
     Private Sub WatchWMI()
         Try
 
-            ' The "Start" entry written below makes the count nonzero, so only the first call
-            ' after the constructor clears the log subscribes. Later calls go straight to setting
-            ' StartWMI.
-            If InLog.Entries.Count = 0 Then
+            ' Only the first call that gets through subscribes, whatever the log already holds.
+            ' Later calls go straight to setting StartWMI.
+            If StartWMI = False Then
 
                 GetWmi = GetObject("winmgmts:root/wmi")
                 AcpiFunction = GetWmi.InstancesOf("GARNELIA_GET")
