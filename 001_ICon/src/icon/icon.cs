@@ -72,8 +72,8 @@ namespace icon
                 return;
             }
 
-            // With five arguments, "-o" is not excluded from this scan, so an "-o" placed before
-            // the extension would itself be taken as the extension.
+            // With five arguments, "-o" and the path after it are skipped in this scan, so they
+            // may stand before the extension too.
             if (args.Length == 5 && Array.IndexOf(args, "-f") >= 0 && Array.IndexOf(args, "-s") >= 0 && Array.IndexOf(args, "-b") < 0 && Array.IndexOf(args, "-o") >= 0)
             {
                 string path = args[Array.IndexOf(args, "-o") + 1];
@@ -81,7 +81,7 @@ namespace icon
                 string ext = "";
                 for (int i = 0; i < args.Length; i++)
                 {
-                    if (args[i].ToString() != "-b" && args[i].ToString() != "-s" && args[i].ToString() != "-f")
+                    if (args[i].ToString() != "-b" && args[i].ToString() != "-s" && args[i].ToString() != "-f" && args[i].ToString() != "-o" && i != Array.IndexOf(args, "-o") + 1)
                     {
                         ext = args[i].ToString().StartsWith(".") ? args[i].ToString() : "." + args[i].ToString();
                         break;
@@ -165,8 +165,8 @@ namespace icon
         /// </summary>
         public static string IconToBase64(string ext, bool isLargeIcon = true)
         {
-            Bitmap bitmap = GetIcon(ext, isLargeIcon).ToBitmap();
-
+            using (Icon icon = GetIcon(ext, isLargeIcon))
+            using (Bitmap bitmap = icon.ToBitmap())
             using (MemoryStream ms = new MemoryStream())
             {
                 bitmap.Save(ms, System.Drawing.Imaging.ImageFormat.Png);
@@ -188,8 +188,8 @@ namespace icon
         /// </summary>
         public static int IconToFile(string ext, string path, bool isLargeIcon = true)
         {
-            Bitmap bitmap = GetIcon(ext, isLargeIcon).ToBitmap();
-
+            using (Icon icon = GetIcon(ext, isLargeIcon))
+            using (Bitmap bitmap = icon.ToBitmap())
             using (MemoryStream ms = new MemoryStream())
             {
                 bitmap.Save(ms, System.Drawing.Imaging.ImageFormat.Png);
