@@ -4,7 +4,7 @@ set -euo pipefail
 cd "$(dirname "$0")"
 
 missing=""
-for package in mono-devel libgdiplus xvfb xauth shared-mime-info adwaita-icon-theme gcc make; do
+for package in mono-devel libgdiplus xvfb xauth shared-mime-info adwaita-icon-theme xdotool gcc make; do
   dpkg -s "$package" >/dev/null 2>&1 || missing="$missing $package"
 done
 if [ -n "$missing" ]; then

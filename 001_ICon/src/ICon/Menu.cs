@@ -560,6 +560,8 @@ namespace ICon
 			{
 				MessageBox.Show("Can not access event log, it may be caused by guest user account login with limited access right. In order to work around this problem, please login in using standard user account.","Popup Menu");
 				Application.Exit();
+				// Application.Exit ends no message loop yet: end the process before the waits below.
+				Environment.Exit(0);
 			}
 
 			eventLog1.Log="OutLog";
@@ -727,7 +729,7 @@ namespace ICon
 									// marshalled as an ANSI string.
 									COPYDATASTRUCT mystr;
 									mystr.dwData = (IntPtr)100;
-									mystr.cbData=14;
+									mystr.cbData=3;
 									int intIcon=0;
 									System.Diagnostics.Process[] myproc;				
 									myproc=System.Diagnostics.Process.GetProcessesByName("BisonCap");	
@@ -752,7 +754,7 @@ namespace ICon
 								{									
 									COPYDATASTRUCT mystr;
 									mystr.dwData = (IntPtr)100;
-									mystr.cbData=14;										
+									mystr.cbData=3;										
 									mystr.lpData="33";
 									int hnd=FindWindow(null,"Garnelia_Tray");
 									SendMessage(hnd,74,0,ref mystr);
@@ -1388,7 +1390,7 @@ namespace ICon
 			{
 				COPYDATASTRUCT mystr;
 				mystr.dwData = (IntPtr)100;
-				mystr.cbData=14;
+				mystr.cbData=3;
 				mystr.lpData="33";
 				int hnd=FindWindow(null,"Garnelia_Tray");
 				SendMessage(hnd,74,0,ref mystr);
@@ -1508,7 +1510,7 @@ namespace ICon
 						// only if FindWindow found it (non-zero handle).
 						COPYDATASTRUCT mystr;
 						mystr.dwData = (IntPtr)100;
-						mystr.cbData=14;										
+						mystr.cbData=3;										
 						mystr.lpData="33";
 						int h=FindWindow(null,"Garnelia_Tray");
 						if(h!=0)
@@ -1742,7 +1744,12 @@ namespace ICon
 				Graphics g = Graphics.FromImage(oImage);
 				double w = Math.Floor(Volume.Value * 0.6);
 				g.FillRectangle(Brushes.LightSeaGreen,12,31,(int)w,7);
+				g.Dispose();
+				// Each tick's images replace the last tick's: free those and the drawing copies.
+				Image shown = btnVolume.Image;
 				btnVolume.Image = new Bitmap(oImage);
+				shown.Dispose();
+				img.Dispose();
 				BR.Value = GetBrightness();	
 				img = new Bitmap(BR._picture0);
 				oImage = img;
@@ -1750,7 +1757,11 @@ namespace ICon
 				w = Math.Floor(BR.Value * 15.60);
 				w = w * 0.55;
 				g.FillRectangle(Brushes.LightSeaGreen,12,31,(int)w,7);
+				g.Dispose();
+				shown = btnLCD.Image;
 				btnLCD.Image = new Bitmap(oImage);
+				shown.Dispose();
+				img.Dispose();
 			}
 			catch
 			{

@@ -1,4 +1,5 @@
 using System;
+using System.Diagnostics;
 using System.IO;
 using System.Linq;
 using System.Runtime.InteropServices;
@@ -204,6 +205,30 @@ namespace ICon.Tests
             {
                 dup2(stdout, 1);
             }
+        }
+
+        [DllImport("libc")] private static extern int getuid();
+        [DllImport("libc")] private static extern int chmod(string path, int mode);
+
+        [Fact]
+        public void StartEndsAfterItsMessageWhenTheEventLogCannotBeRead()
+        {
+            // A user who may not read the log folder: nobody when the tests run as root, on a copy of the panel it can read.
+            string guest = Path.Combine(panel.Folder, "guest");
+            Directory.CreateDirectory(Path.Combine(guest, "eventlog"));
+            chmod(Path.Combine(guest, "eventlog"), 0);
+            foreach (string file in Directory.GetFiles(AppDomain.CurrentDomain.BaseDirectory))
+                File.Copy(file, Path.Combine(guest, Path.GetFileName(file)));
+            File.Copy(Environment.GetEnvironmentVariable("XAUTHORITY"), Path.Combine(guest, "Xauthority"));
+            chmod(Path.Combine(guest, "Xauthority"), 420);
+            bool root = getuid() == 0;
+            var start = new ProcessStartInfo(root ? "setpriv" : "mono", (root ? "--reuid=65534 --regid=65534 --clear-groups mono " : "") + "ICon.exe") { WorkingDirectory = guest, UseShellExecute = false };
+            start.EnvironmentVariables["MONO_EVENTLOG_TYPE"] = "local:" + Path.Combine(guest, "eventlog");
+            start.EnvironmentVariables["XAUTHORITY"] = Path.Combine(guest, "Xauthority");
+            var menu = Process.Start(start);
+            Assert.True(Process.Start("xdotool", "search --sync --name \"Popup Menu\" key --window %1 Return").WaitForExit(30000));
+            Assert.True(menu.WaitForExit(10000));
+            Assert.Equal(0, menu.ExitCode);
         }
     }
 }
