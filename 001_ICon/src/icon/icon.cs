@@ -16,7 +16,7 @@ namespace icon
                 return;
             }
 
-            if (args.Length == 1 && args[0].ToString() == "-h")
+            if (args.Length == 1 && args[0] == "-h")
             {
                 Console.WriteLine("\r\n获取系统关联图标\r\n");
 
@@ -35,20 +35,20 @@ namespace icon
                 return;
             }
 
-            if (args.Length == 2 && args[0].ToString() == "-b")
+            if (args.Length == 2 && args[0] == "-b")
             {
                 // Prefixes "." when missing, so "zip" and ".zip" both become ".zip".
-                string ext = args[1].ToString().StartsWith(".") ? args[1].ToString() : "." + args[1].ToString();
+                string ext = args[1].StartsWith(".") ? args[1] : "." + args[1];
                 Console.Write(SysFileInfo.IconToBase64(ext));
                 return;
             }
 
-            if (args.Length == 4 && args[0].ToString() == "-f" && args[2].ToString() == "-o")
+            if (args.Length == 4 && args[0] == "-f" && args[2] == "-o")
             {
                 // Arguments are fixed as -f ext -o path, so args[1] is the extension and the path
                 // follows "-o".
                 string path = args[Array.IndexOf(args, "-o") + 1];
-                string ext = args[1].ToString().StartsWith(".") ? args[1].ToString() : "." + args[1].ToString();
+                string ext = args[1].StartsWith(".") ? args[1] : "." + args[1];
                 Console.Write(SysFileInfo.IconToFile(ext, path));
                 return;
             }
@@ -62,9 +62,9 @@ namespace icon
                 {
                     // The first argument that is not -b, -s or -f becomes the extension; if none
                     // qualifies, ext stays "" and that is passed on.
-                    if (args[i].ToString() != "-b" && args[i].ToString() != "-s" && args[i].ToString() != "-f")
+                    if (args[i] != "-b" && args[i] != "-s" && args[i] != "-f")
                     {
-                        ext = args[i].ToString().StartsWith(".") ? args[i].ToString() : "." + args[i].ToString();
+                        ext = args[i].StartsWith(".") ? args[i] : "." + args[i];
                         break;
                     }
                 }
@@ -81,9 +81,9 @@ namespace icon
                 string ext = "";
                 for (int i = 0; i < args.Length; i++)
                 {
-                    if (args[i].ToString() != "-b" && args[i].ToString() != "-s" && args[i].ToString() != "-f" && args[i].ToString() != "-o" && i != Array.IndexOf(args, "-o") + 1)
+                    if (args[i] != "-b" && args[i] != "-s" && args[i] != "-f" && args[i] != "-o" && i != Array.IndexOf(args, "-o") + 1)
                     {
-                        ext = args[i].ToString().StartsWith(".") ? args[i].ToString() : "." + args[i].ToString();
+                        ext = args[i].StartsWith(".") ? args[i] : "." + args[i];
                         break;
                     }
                 }
