@@ -605,8 +605,8 @@ namespace ICon
 					break;
 
 				case Microsoft.Win32.PowerModes.StatusChange:
-					Type PowerEvcent = typeof(PowerStatus);
-					PropertyInfo[] PS = PowerEvcent.GetProperties();
+					Type PowerStatusType = typeof(PowerStatus);
+					PropertyInfo[] PS = PowerStatusType.GetProperties();
 					// Properties are picked by position in the GetProperties array. Index 0 is
 					// compared with "Online" and index 3 is parsed as a number, so reordering
 					// either index reads a different property.
@@ -1319,8 +1319,7 @@ namespace ICon
 			btnLCD.Image = BR._picture0;
 			BR.Value = GetBrightness();	
 			Bitmap img = new Bitmap(BR._picture0);
-            Image oImage = img;
-            Graphics g = Graphics.FromImage(oImage);
+            Graphics g = Graphics.FromImage(img);
             // Brightness runs 0 to 7, as clamped by the arrow handlers. At 7, floor(109.2) = 109
             // and 109 × 0.55 = 59.95, giving a 59 px bar. At 1 the bar is 8 px.
             double w = Math.Floor(BR.Value * 15.60);
@@ -1328,7 +1327,7 @@ namespace ICon
 			g.FillRectangle(Brushes.LightSeaGreen,12,31,(int)w,7);
 			pictureBox1.Image = ICon.Properties.Resources.de00;	
 			pictureBox2.Image = ICon.Properties.Resources.de01;	
-			btnLCD.Image = new Bitmap(oImage);
+			btnLCD.Image = new Bitmap(img);
 			btnLCD.Size = new Size(125,50);
 			btnLCD.Location = new System.Drawing.Point(0,0);
 
@@ -1336,15 +1335,14 @@ namespace ICon
 			btnVolume.Image = Volume._picture0;
 			Volume.Value = GetVolume();			
 			img = Volume._picture0;
-			oImage = img;
-			g = Graphics.FromImage(oImage);
+			g = Graphics.FromImage(img);
 			// Volume runs 0 to 100 and the bar width is value × 0.6, so 100 draws 60 px at
 			// (12,31), matching the brightness bar.
 			w = Math.Floor(Volume.Value * 0.6);
 			g.FillRectangle(Brushes.LightSeaGreen,12,31,(int)w,7);
 			pictureBox3.Image = ICon.Properties.Resources.volumed0;
 			pictureBox4.Image = ICon.Properties.Resources.volumed1;
-			btnVolume.Image = new Bitmap(oImage);
+			btnVolume.Image = new Bitmap(img);
 			btnVolume.Size = new Size(125,50);
 			btnVolume.Location = new System.Drawing.Point(0,50);
 
@@ -1409,11 +1407,10 @@ namespace ICon
 			}
 			SetVolume(Volume.Value);
 			Bitmap img = new Bitmap(ICon.Properties.Resources.volumed);
-			Image oImage = img;
-			Graphics g = Graphics.FromImage(oImage);
+			Graphics g = Graphics.FromImage(img);
 			double w = Math.Floor(Volume.Value * 0.6);
 			g.FillRectangle(Brushes.LightSeaGreen,12,31,(int)w,7);
-			btnVolume.Image = new Bitmap(oImage);
+			btnVolume.Image = new Bitmap(img);
 		}
 
 		private void LeftTimer_Tick(object sender, System.EventArgs e)
@@ -1427,11 +1424,10 @@ namespace ICon
 			}
 			SetVolume(Volume.Value);
 			Bitmap img = new Bitmap(ICon.Properties.Resources.volumed);
-			Image oImage = img;
-			Graphics g = Graphics.FromImage(oImage);
+			Graphics g = Graphics.FromImage(img);
 			double w = Math.Floor(Volume.Value * 0.6);
 			g.FillRectangle(Brushes.LightSeaGreen,12,31,(int)w,7);
-			btnVolume.Image = new Bitmap(oImage);
+			btnVolume.Image = new Bitmap(img);
 		}
 
 		public void MouseEventHandler(object sender, System.Windows.Forms.MouseEventArgs e)
@@ -1638,12 +1634,11 @@ namespace ICon
 			SetBrightness(BR.Value);
 
 			Bitmap img = new Bitmap(BR._picture0);
-			Image oImage = img;
-			Graphics g = Graphics.FromImage(oImage);
+			Graphics g = Graphics.FromImage(img);
 			double w = Math.Floor(BR.Value * 15.60);
 			w = w * 0.55;
 			g.FillRectangle(Brushes.LightSeaGreen,12,31,(int)w,7);
-			btnLCD.Image = new Bitmap(oImage);			
+			btnLCD.Image = new Bitmap(img);			
 		}
 
 		private void pictureBox2_Click(object sender, System.EventArgs e)
@@ -1659,12 +1654,11 @@ namespace ICon
 			SetBrightness(BR.Value);
 					
 			Bitmap img = new Bitmap(BR._picture0);
-			Image oImage = img;
-			Graphics g = Graphics.FromImage(oImage);
+			Graphics g = Graphics.FromImage(img);
 			double w = Math.Floor(BR.Value * 15.60);
 			w = w * 0.55;
 			g.FillRectangle(Brushes.LightSeaGreen,12,31,(int)w,7);
-			btnLCD.Image = new Bitmap(oImage);
+			btnLCD.Image = new Bitmap(img);
 		}
 
 		private void pictureBox3_MouseDown(object sender, System.Windows.Forms.MouseEventArgs e)
@@ -1682,11 +1676,10 @@ namespace ICon
 			}
 			SetVolume(Volume.Value);
 			Bitmap img = new Bitmap(ICon.Properties.Resources.volumed);
-			Image oImage = img;
-			Graphics g = Graphics.FromImage(oImage);
+			Graphics g = Graphics.FromImage(img);
 			double w = Math.Floor(Volume.Value * 0.6);
 			g.FillRectangle(Brushes.LightSeaGreen,12,31,(int)w,7);
-			btnVolume.Image = new Bitmap(oImage);
+			btnVolume.Image = new Bitmap(img);
 			LeftTimer.Start();
 		}
 
@@ -1710,11 +1703,10 @@ namespace ICon
 			}
 			SetVolume(Volume.Value);
 			Bitmap img = new Bitmap(ICon.Properties.Resources.volumed);
-			Image oImage = img;
-			Graphics g = Graphics.FromImage(oImage);
+			Graphics g = Graphics.FromImage(img);
 			double w = Math.Floor(Volume.Value * 0.6);
 			g.FillRectangle(Brushes.LightSeaGreen,12,31,(int)w,7);
-			btnVolume.Image = new Bitmap(oImage);
+			btnVolume.Image = new Bitmap(img);
 			RightTimer.Start();
 		}
 
@@ -1740,26 +1732,24 @@ namespace ICon
 				btnSpeak.Image = Speaker.Picture;
 				Volume.Value = GetVolume();			
 				Bitmap img = new Bitmap(ICon.Properties.Resources.volumed);
-				Image oImage = img;
-				Graphics g = Graphics.FromImage(oImage);
+				Graphics g = Graphics.FromImage(img);
 				double w = Math.Floor(Volume.Value * 0.6);
 				g.FillRectangle(Brushes.LightSeaGreen,12,31,(int)w,7);
 				g.Dispose();
 				// Each tick's images replace the last tick's: free those and the drawing copies.
 				Image shown = btnVolume.Image;
-				btnVolume.Image = new Bitmap(oImage);
+				btnVolume.Image = new Bitmap(img);
 				shown.Dispose();
 				img.Dispose();
 				BR.Value = GetBrightness();	
 				img = new Bitmap(BR._picture0);
-				oImage = img;
-				g = Graphics.FromImage(oImage);
+				g = Graphics.FromImage(img);
 				w = Math.Floor(BR.Value * 15.60);
 				w = w * 0.55;
 				g.FillRectangle(Brushes.LightSeaGreen,12,31,(int)w,7);
 				g.Dispose();
 				shown = btnLCD.Image;
-				btnLCD.Image = new Bitmap(oImage);
+				btnLCD.Image = new Bitmap(img);
 				shown.Dispose();
 				img.Dispose();
 			}
