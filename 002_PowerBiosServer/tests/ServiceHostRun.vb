@@ -41,7 +41,15 @@ Public Class ServiceHostRun
     End Sub
 
     Public Function Messages(ByVal log As String) As List(Of String)
-        Return New EventLog(log).Entries.Cast(Of EventLogEntry)().Select(Function(entry) entry.Message).ToList()
+        ' Mono's local log reads each entry from its own file: one still being written reads as
+        ' empty and throws, so read again.
+        Do
+            Try
+                Return New EventLog(log).Entries.Cast(Of EventLogEntry)().Select(Function(entry) entry.Message).ToList()
+            Catch ex As NullReferenceException
+                Threading.Thread.Sleep(50)
+            End Try
+        Loop
     End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose

@@ -90,10 +90,17 @@ namespace ICon.Tests
         {
             foreach (string reply in new[] { "8", "1" })
             {
+                int replies = panel.OutLog().Count(message => message.StartsWith("Arg018^"));
                 int before = Count("Arg018^" + reply);
                 panel.Click("btnGSensor");
-                Assert.True(PanelRun.WaitFor(() => Count("Arg018^" + reply) > before));
-                Assert.True(PanelRun.WaitFor(() => panel.OutLog().Last() == "Arg018^" + reply && Shows(Device("GSensor"), "btnGSensor")));
+                Assert.True(PanelRun.WaitFor(() => panel.OutLog().Count(message => message.StartsWith("Arg018^")) > replies));
+                // Mono's local log skips an entry that the panel reads while the service still writes
+                // it, and the panel misses that reply: ask for the status again, as the panel does.
+                for (int ask = 0; !PanelRun.WaitFor(() => Count("Arg018^" + reply) > before && panel.OutLog().Last() == "Arg018^" + reply && Shows(Device("GSensor"), "btnGSensor"), 3); ask++)
+                {
+                    Assert.True(ask < 3);
+                    panel.Service.ExecuteCommand(146);
+                }
             }
             Assert.Equal(1, Device("GSensor").Status);
         }

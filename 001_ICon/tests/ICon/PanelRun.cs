@@ -58,7 +58,19 @@ namespace ICon.Tests
 
         public List<string> OutLog()
         {
-            return new EventLog("OutLog").Entries.Cast<EventLogEntry>().Select(entry => entry.Message).ToList();
+            // Mono's local log reads each entry from its own file: one still being written reads as
+            // empty and throws, so read again.
+            while (true)
+            {
+                try
+                {
+                    return new EventLog("OutLog").Entries.Cast<EventLogEntry>().Select(entry => entry.Message).ToList();
+                }
+                catch (NullReferenceException)
+                {
+                    Thread.Sleep(50);
+                }
+            }
         }
 
         public T Get<T>(string field)
